@@ -1,0 +1,44 @@
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+
+namespace Expand
+{
+	[StandardModule]
+	internal sealed class Expand
+	{
+		public static bool ErrorEncountered;
+
+		private static string AppPath;
+
+		private static string HomePath;
+
+		public static bool TarpPro = false;
+
+		public static string ReadBinaryLine(int FileSpec)
+		{
+			string amp = "";
+			string result;
+			byte byteRead = 0;
+            while (true)
+            {
+				FileSystem.FileGet(FileSpec, ref byteRead, -1L);
+				amp += Conversions.ToString(Strings.Chr((int) byteRead));
+				// Only a CR LF pair ends a line; a lone CR or LF stays in the result.
+				if (StringType.StrLike(amp, "*\r\n", CompareMethod.Binary))
+                {
+					// The match guarantees at least two characters, so this length never goes
+					// negative.
+					amp = Strings.Mid(amp, 1, checked(Strings.Len(amp) - 2));
+					break;
+                }
+                if (FileSystem.EOF(FileSpec))
+                {
+                    break;
+                }
+            }
+			result = amp;
+			return result;
+		}
+
+	}
+}
