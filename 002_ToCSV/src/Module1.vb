@@ -5,7 +5,6 @@ Module Module1
     Public ErrorEncountered As Boolean
 
     Sub Main()
-        Dim SheetText As String
         Dim FSys As New Scripting.FileSystemObject
         AppPath = FSys.GetParentFolderName(System.Environment.CommandLine.Replace(Chr(34), ""))
         AppPath = System.Environment.CommandLine.Replace(Chr(34), "")
@@ -58,7 +57,12 @@ Module Module1
                 End
             End If
         End If
-        SheetText = Command().ToString.Trim.ToUpper
+        ConvertToCSV(Command())
+    End Sub
+    Sub ConvertToCSV(ByVal CommandText As String)
+        Dim SheetText As String
+        Dim FSys As New Scripting.FileSystemObject
+        SheetText = CommandText.Trim.ToUpper
         SheetText = SheetText.Replace(Chr(34), "")
         If SheetText.Trim() = "" Then
             Console.WriteLine("TOCSV.EXE")

@@ -1062,9 +1062,9 @@ Public Class tarpDataSet
                         ' and "34" once the bracket characters are removed.
                         temp = DataArray(i).Substring(0, DataArray(i).IndexOf("=") - 1).Trim
                         Labels = Common.ParseString(temp, ",", qRaiseElement, True)
+                        Labels(0) = Labels(0).Substring(1)
                         If Labels(0).IndexOf(":") <> -1 Then Labels(0) = Labels(0).Substring(InStrRev(Labels(0), ":"))
                         If Labels(1).IndexOf(":") <> -1 Then Labels(1) = Labels(1).Substring(InStrRev(Labels(1), ":"))
-                        Labels(0) = Labels(0).Substring(1)
                         If qRaiseElement = 2 Then Labels(1) = Labels(1).Substring(0, Labels(1).Length - 1)
                         If IsNumeric(Labels(0)) = False Or IsNumeric(Labels(1)) = False Then
                             Stop
@@ -1141,6 +1141,8 @@ Public Class tarpDataSet
                     PrevSolution = Solution
                     Solution = "SS"
                     ProblemTimeFound = True
+                    Count += qRaiseSum
+                    qRaiseSum = 0
                 ElseIf TempString Like "*SLFWBK*" Then
                     PrevSolution = Solution
                     Solution = "TR"
@@ -1149,6 +1151,7 @@ Public Class tarpDataSet
                         If Solution = "TR" Then
                             PrevLoopTime = LoopTime
                             LoopTime = TempString.Substring(TempString.IndexOf("=") + 1).Trim
+                            If IsNumeric(LoopTime) = False Then LoopTime = LoopTime.Substring(0, LoopTime.IndexOf(" "))
                             Count += qRaiseSum
                             qRaiseSum = 0
                         End If
@@ -1170,6 +1173,7 @@ Public Class tarpDataSet
                     'New block reference
                     Submodel = TempString.Substring(1)
                     Count += qRaiseSum
+                    qRaiseSum = 0
                     TempVar = ""
                 ElseIf TempString Like "TABLE OUTPUT WITH ZENTS*" Then
                     'First we want to capture ZEN and column names for the table
@@ -1262,7 +1266,6 @@ Public Class tarpDataSet
                         ' joined with "|".
                         If TempStr3 Like "*L*" And HeaderLine Like "*LABEL*" Then
                             SaveValue = ""
-                            NodeNo = ""
                             If TempStr3 Like "L*" Then
                                 TailLabels = ""
                                 LabelIndex = VarNo - 1
@@ -1284,7 +1287,7 @@ Public Class tarpDataSet
                                 temp2 = TempString.Substring(0, LabelEnd).Trim & TailLabels
                             ElseIf TempStr3 Like "*L" Then
                                 HeadLabels = ""
-                                LabelIndex = 0
+                                LabelIndex = 1
                                 For i = 0 To TempString.Length - 1
                                     If TempString.Substring(i, 1) = " " Then
                                         If Not HeadLabels.EndsWith("|") Then
@@ -1303,7 +1306,7 @@ Public Class tarpDataSet
                                 temp2 = HeadLabels & TempString.Substring(LabelStart).Trim
                             Else
                                 HeadLabels = ""
-                                LabelIndex = 0
+                                LabelIndex = 1
                                 For i = 0 To TempString.Length - 1
                                     If TempString.Substring(i, 1) = " " Then
                                         If Not HeadLabels.EndsWith("|") Then
@@ -1353,6 +1356,45 @@ Public Class tarpDataSet
                             Next
                         End If
 
+                        ' Timesteps are recorded before the row is stored, so the first row of a
+                        ' new timestep is stored from the reset Count.
+                        If ProblemTimeFound = True Then
+                            'Storing timesteps
+                            If Solution <> PrevSolution Then
+                                PrevSolution = Solution
+                                PrevLoopCt = LoopCt
+                                PrevLoopTime = LoopTime
+                                If Solution = "SS" Or Solution = "Initial" Then
+                                    TimeSteps(NoTimesteps) = Solution
+                                Else
+                                    TimeSteps(NoTimesteps) = LoopTime
+                                End If
+                                NoTimesteps += 1
+                                If NoTimesteps = 2 Then NoNodes = Count
+                                'Reset the counter if we are processing the data
+                                If RequestedData <> ValidData.NodesOnly Then Count = 0
+                                ProblemTimeFound = False
+                            ElseIf Solution = "SS" Then
+                                If LoopCt <> PrevLoopCt Then
+                                    PrevLoopCt = LoopCt
+                                    TimeSteps(NoTimesteps) = Solution
+                                    NoTimesteps += 1
+                                    If NoTimesteps = 2 Then NoNodes = Count
+                                    'Reset the counter if we are processing the data
+                                    If RequestedData <> ValidData.NodesOnly Then Count = 0
+                                End If
+                                ProblemTimeFound = False
+                            ElseIf Solution = "TR" Then
+                                PrevLoopTime = LoopTime
+                                TimeSteps(NoTimesteps) = LoopTime
+                                NoTimesteps += 1
+                                If NoTimesteps = 2 Then NoNodes = Count
+                                'Reset the counter if we are processing the data
+                                If RequestedData <> ValidData.NodesOnly Then Count = 0
+                                ProblemTimeFound = False
+                            End If
+                        End If
+
                         ' A row may wrap over several lines. Pieces collect in CSVData behind "|"
                         ' until the last header column matches the last ZENT column. The earlier
                         ' values are then split back off and the new value appended.
@@ -1397,44 +1439,6 @@ Public Class tarpDataSet
                             qRaiseSum += 1
                         End If
 
-                        ' Timesteps are recorded after the row is stored, so the first row of a
-                        ' table still has its index from the previous Count.
-                        If ProblemTimeFound = True Then
-                            'Storing timesteps
-                            If Solution <> PrevSolution Then
-                                PrevSolution = Solution
-                                PrevLoopCt = LoopCt
-                                PrevLoopTime = LoopTime
-                                If Solution = "SS" Or Solution = "Initial" Then
-                                    TimeSteps(NoTimesteps) = Solution
-                                Else
-                                    TimeSteps(NoTimesteps) = LoopTime
-                                End If
-                                NoTimesteps += 1
-                                If NoTimesteps = 2 Then NoNodes = Count
-                                'Reset the counter if we are processing the data
-                                If RequestedData <> ValidData.NodesOnly Then Count = 0
-                                ProblemTimeFound = False
-                            ElseIf Solution = "SS" Then
-                                If LoopCt <> PrevLoopCt Then
-                                    PrevLoopCt = LoopCt
-                                    TimeSteps(NoTimesteps) = Solution
-                                    NoTimesteps += 1
-                                    If NoTimesteps = 2 Then NoNodes = Count
-                                    'Reset the counter if we are processing the data
-                                    If RequestedData <> ValidData.NodesOnly Then Count = 0
-                                End If
-                                ProblemTimeFound = False
-                            ElseIf Solution = "TR" Then
-                                PrevLoopTime = LoopTime
-                                TimeSteps(NoTimesteps) = LoopTime
-                                NoTimesteps += 1
-                                If NoTimesteps = 2 Then NoNodes = Count
-                                'Reset the counter if we are processing the data
-                                If RequestedData <> ValidData.NodesOnly Then Count = 0
-                                ProblemTimeFound = False
-                            End If
-                        End If
                     End If
                 End If
 
@@ -1442,7 +1446,9 @@ Public Class tarpDataSet
                 ' A "-99999" line opens a new timestep, and the rest of the line is its time.
                 If TempString Like "-99999*" Then
                     LoopTime = TempString.Substring(6).Trim
+                    TimeSteps(NoTimesteps) = LoopTime
                     NoTimesteps += 1
+                    If NoTimesteps = 2 Then NoNodes = Count
                     Count = 0
                 Else
                     If RequestedData <> ValidData.TimestepsOnly AndAlso RequestedData <> ValidData.NodesOnly Then
@@ -1455,8 +1461,8 @@ Public Class tarpDataSet
                     Else
                         iMax = 0
                     End If
-                    If NoTimesteps = 2 Then
-                        NodeList(Count) = DataArray(i).Substring(0, DataArray(i).IndexOf(" ") - 1).Trim
+                    If NoTimesteps = 1 Then
+                        NodeList(Count) = DataArray(i).Substring(0, DataArray(i).IndexOf(" ")).Trim
                         CSVData(Count) = DataArray(i).Substring(DataArray(i).IndexOf(" ") + 1).Trim
                         Count += 1
                     Else
@@ -2604,10 +2610,10 @@ ErrVector:
                             ' 32 becomes "=20 * 1.8 + 32".
                             If (ConvertParam1From <> ConvertParam1To Or ConvertParam2From <> ConvertParam2To) And _
                                     ((Data.Length <> 1 AndAlso Data(j, i).ToString <> "") OrElse (Data.Length = 1 AndAlso MatrixData(j, i) <> "")) Then
-                                If Data.Length = 1 Then
-                                    DataLine = DataLine & ",=" & Data(i, j).ToString
+                                If Data.Length <> 1 Then
+                                    DataLine = DataLine & ",=" & Data(j, i).ToString
                                 Else
-                                    DataLine = DataLine & ",=" & MatrixData(i, j)
+                                    DataLine = DataLine & ",=" & MatrixData(j, i)
                                 End If
                                 If SourceParameter = "T" Then
                                     DataLine = DataLine & " * " & ConversionArray(1, ConvertParam1From, ConvertParam1To, 0)
@@ -2615,9 +2621,9 @@ ErrVector:
                                 ElseIf SourceParameter = "Q" Then
                                     DataLine = DataLine & " * " & ConversionArray(2, ConvertParam1From, ConvertParam1To, 0)
                                 ElseIf SourceParameter = "G" Then
-                                    If NodeTypeList(i) = "L" Then
+                                    If NodeTypeList(j) = "L" Then
                                         DataLine = DataLine & " * " & ConversionArray(4, ConvertParam1From, ConvertParam1To, 0)
-                                    ElseIf NodeTypeList(i) = "R" Then
+                                    ElseIf NodeTypeList(j) = "R" Then
                                         DataLine = DataLine & " * " & ConversionArray(3, ConvertParam2From, ConvertParam2To, 0)
                                     End If
                                 End If
@@ -2704,7 +2710,7 @@ ErrVector:
                     For j = 0 To NoTimesteps - 1
                         If OutputTimeStepsBool(j) = True Then
                             If (ConvertParam1From <> ConvertParam1To Or ConvertParam2From <> ConvertParam2To) And _
-                                    ((Data.Length > 1 AndAlso CBool(Data(i, j).ToString)) OrElse (Data.Length = 1 AndAlso MatrixData(i, j) <> "")) Then
+                                    ((Data.Length > 1 AndAlso Data(i, j).ToString <> "") OrElse (Data.Length = 1 AndAlso MatrixData(i, j) <> "")) Then
                                 If Data.Length <> 1 Then
                                     DataLine = DataLine & ",=" & Data(i, j).ToString
                                 Else
