@@ -1963,7 +1963,7 @@ Public Class tarpDataSet
                     Labels = Common.ParseString(TempString, ",", iMax, True)
                     If Count = 0 Then
                         ReDim TimeSteps(iMax - 1)
-                        NoTimesteps = iMax + 1
+                        NoTimesteps = iMax - 1
                         For i = 1 To iMax - 1
                             TimeSteps(i - 1) = Labels(i)
                         Next
@@ -1972,6 +1972,7 @@ Public Class tarpDataSet
                         NodeList(NoNodes) = TempString.Substring(0, TempString.IndexOf(","))
                         CSVData(NoNodes) = TempString.Substring(TempString.IndexOf(",") + 1)
                         NoNodes += 1
+                        Count = NoNodes
                     End If
                 End If
             End If

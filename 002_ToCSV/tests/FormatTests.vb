@@ -78,4 +78,20 @@ Public Class FormatTests
         AssertRows(Load("TMG_T.OUT", "TMG", "T"), "0.0,100.0,200.0", "-1,0,2",
                    "101 -> 20.5,25.5,30.5", "102 -> 21.0,26.0,31.0", "103 -> 22.5,27.5,32.5")
     End Sub
+
+    <Fact>
+    Public Sub CsvReadsTimestepsFromTheHeader()
+        AssertRows(Load("CSV_3STEPS.CSV", "CSV", "T"), "0,100,200", "-1,0,2",
+                   "MAIN.1 -> 20.5,21.0,22.0", "MAIN.2 -> 30.5,31.0,32.0", "MAIN.3 -> 40.5,41.0,42.0")
+    End Sub
+
+    <Fact>
+    Public Sub SpaceTabAndSingleTimestepHeadersKeepEveryNode()
+        For Each Sample As String() In {New String() {"SPACE.TXT", "Space"}, New String() {"TAB.TXT", "Tab"}}
+            AssertRows(Load(Sample(0), Sample(1), "T"), "0,100,200", "-1,0,2",
+                       "MAIN.1 -> 20.5,21.0,22.0", "MAIN.2 -> 30.5,31.0,32.0")
+        Next
+        AssertRows(Load("CSV_1STEP.CSV", "CSV", "T"), "SS", "0,-1,-1",
+                   "MAIN.1 -> 20.5", "MAIN.2 -> 30.5", "MAIN.3 -> 40.5")
+    End Sub
 End Class
