@@ -381,7 +381,9 @@ Module Common
                         End If
                     Next
                 Next
-                ReDim Preserve tempStr(NoEntries)
+                ' The field after the last separator counts too
+                NoEntries += 1
+                ReDim Preserve tempStr(NoEntries - 1)
                 ParseString = tempStr
             End If
         End If
@@ -551,7 +553,7 @@ Module Common
                                 SecondArray(Less, Count2) = SecondArray(Greater, Count2)
                                 SecondArray(Greater, Count2) = TempStore
                             Next
-                        ElseIf SortIndexFor2D <= UBound(SecondArray, 1) Then
+                        ElseIf SortIndexFor2D <= UBound(SecondArray, 2) Then
                             TempStore = SecondArray(Less, SortIndexFor2D)
                             SecondArray(Less, SortIndexFor2D) = SecondArray(Greater, SortIndexFor2D)
                             SecondArray(Greater, SortIndexFor2D) = TempStore
@@ -564,7 +566,7 @@ Module Common
                                 ThirdArray(Less, Count2) = ThirdArray(Greater, Count2)
                                 ThirdArray(Greater, Count2) = TempStore
                             Next
-                        ElseIf SortIndexFor2D <= UBound(ThirdArray, 1) Then
+                        ElseIf SortIndexFor2D <= UBound(ThirdArray, 2) Then
                             TempStore = ThirdArray(Less, SortIndexFor2D)
                             ThirdArray(Less, SortIndexFor2D) = ThirdArray(Greater, SortIndexFor2D)
                             ThirdArray(Greater, SortIndexFor2D) = TempStore
@@ -577,7 +579,7 @@ Module Common
                                 FourthArray(Less, Count2) = FourthArray(Greater, Count2)
                                 FourthArray(Greater, Count2) = TempStore
                             Next
-                        ElseIf SortIndexFor2D <= UBound(FourthArray, 1) Then
+                        ElseIf SortIndexFor2D <= UBound(FourthArray, 2) Then
                             TempStore = FourthArray(Less, SortIndexFor2D)
                             FourthArray(Less, SortIndexFor2D) = FourthArray(Greater, SortIndexFor2D)
                             FourthArray(Greater, SortIndexFor2D) = TempStore
@@ -590,7 +592,7 @@ Module Common
                                 FifthArray(Less, Count2) = FifthArray(Greater, Count2)
                                 FifthArray(Greater, Count2) = TempStore
                             Next
-                        ElseIf SortIndexFor2D <= UBound(FifthArray, 1) Then
+                        ElseIf SortIndexFor2D <= UBound(FifthArray, 2) Then
                             TempStore = FifthArray(Less, SortIndexFor2D)
                             FifthArray(Less, SortIndexFor2D) = FifthArray(Greater, SortIndexFor2D)
                             FifthArray(Greater, SortIndexFor2D) = TempStore
@@ -748,9 +750,11 @@ QuickSortError:
                 Next
                 ' If all indexes in both values are equal the result depends on
                 ' the number of values in each, and is inverted for a check
-                ' containing "<"
+                ' containing "<".  With as many values in each, the two are equal.
                 CompareValues = IIf((NoVal1 > NoVal2), False, True)
-                If CompareType Like "*<*" Then
+                If NoVal1 = NoVal2 Then
+                    CompareValues = CompareType Like "[<>]=" Or CompareType = "=" Or CompareType = "GE" Or CompareType = "LE" Or CompareType = "EQ"
+                ElseIf CompareType Like "*<*" Then
                     CompareValues = Not CompareValues
                 End If
             End If
@@ -861,6 +865,7 @@ BinarySearchError:
                  & vbCrLf & "at line number " & Err.Erl & _
                  vbCrLf & "Please contact Contoso Support " & _
                  "at support@contoso.example")
+        BinarySearch = -1
         Exit Function
         Stop
         Resume
@@ -924,7 +929,6 @@ GetDrivesError:
         Dim InputStr As String
 
         ' If the file does not exist do nothing
-        Stop
         If Not fs.FileExists(FileStr) Then
             Exit Sub
         End If

@@ -88,7 +88,7 @@ Module Module1
         Dim ParamText As String
         Dim tarpData As New tarpDataSet
         With tarpData
-            ParamText = SheetText.Substring(0, SheetText.IndexOf(" "))
+            ParamText = SheetText.Split(" "c)(0)
             If ParamText.Substring(0, 1) = "-" Then
                 ParamText = ParamText.Substring(1)
             End If

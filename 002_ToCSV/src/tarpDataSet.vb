@@ -171,11 +171,11 @@ Public Class tarpDataSet
         LastCycleEndFiltered = -1
 
         'Setting up unit conversion array
-        ReDim ConversionArray(5, 10, 10, 1)
-        ReDim ConversionUnits(5, 10)
+        ReDim ConversionArray(6, 10, 10, 1)
+        ReDim ConversionUnits(6, 10)
 
         'Initialize the main loop diagonals to 1.0
-        For i = 0 To 5
+        For i = 0 To 6
             ' Only the diagonal for units 0 to 9 is set. Converting a unit to itself then gives
             ' multiplier 1 and offset 0, and every other pair stays zero until filled.
             For j = 0 To 9
@@ -1461,14 +1461,16 @@ Public Class tarpDataSet
                     Else
                         iMax = 0
                     End If
-                    If NoTimesteps = 1 Then
-                        NodeList(Count) = DataArray(i).Substring(0, DataArray(i).IndexOf(" ")).Trim
-                        CSVData(Count) = DataArray(i).Substring(DataArray(i).IndexOf(" ") + 1).Trim
-                        Count += 1
-                    Else
-                        CSVData(Count) = CSVData(Count) & "," & DataArray(i).Substring(DataArray(i).IndexOf(" ") + 1).Trim
-                        Count += 1
-                    End If
+                    For i = 0 To iMax - 1
+                        If NoTimesteps = 1 Then
+                            NodeList(Count) = DataArray(i).Substring(0, DataArray(i).IndexOf(" ")).Trim
+                            CSVData(Count) = DataArray(i).Substring(DataArray(i).IndexOf(" ") + 1).Trim
+                            Count += 1
+                        Else
+                            CSVData(Count) = CSVData(Count) & "," & DataArray(i).Substring(DataArray(i).IndexOf(" ") + 1).Trim
+                            Count += 1
+                        End If
+                    Next
                 End If
 
                 '-----------------------------------------------------------------------
@@ -1979,11 +1981,13 @@ Public Class tarpDataSet
 
             'STEP 3: Check to make sure that our array is large enough to handle new data
             'If the warning threshold is breached, then redim the arrays by increments of 10000
-            If Count + qRaiseSum + 100 > NodeList.GetUpperBound(0) Then
+            'TSS rows are indexed by NoNodes, the others by Count; timesteps grow by 1000
+            If Math.Max(Count, NoNodes) + qRaiseSum + 100 > NodeList.GetUpperBound(0) Then
                 ReDim Preserve NodeList(NodeList.GetUpperBound(0) + 10000)
                 ReDim Preserve NodeTypeList(NodeList.GetUpperBound(0))
                 ReDim Preserve CSVData(NodeList.GetUpperBound(0))
             End If
+            If NoTimesteps + 100 > TimeSteps.GetUpperBound(0) Then ReDim Preserve TimeSteps(TimeSteps.GetUpperBound(0) + 1000)
 
             'STEP 4:  Tracking progress
             If CByte((FilePercent / FileLength) * 100) >= NextReportCheckpoint + FileStatusCount Then
@@ -2103,6 +2107,7 @@ Public Class tarpDataSet
                 End If
 
                 'LOAD information stored in a heatload file
+                [in].Close()
                 SaveDesktopParameter = fso.GetParentFolderName(SourceFile) & "\" & fso.GetBaseName(SourceFile) & ".hrl"
                 ' Without average heating, steady values come from the .hrl file with the same
                 ' base name. If it is missing, the method ends here.
@@ -2469,6 +2474,7 @@ ErrVector:
                 & vbNewLine & "Last InputStr was " & vbNewLine & TempString & vbNewLine & Err.Description _
                 & vbNewLine & "at line number " & Err.Erl)
         End If
+        If Not IsNothing([in]) Then [in].Close()
         ErrorEncountered = True
         Exit Sub
         Resume
@@ -2724,7 +2730,7 @@ ErrVector:
                                     DataLine = DataLine & " * " & ConversionArray(2, ConvertParam1From, ConvertParam1To, 0)
                                 ElseIf SourceParameter = "Q""" Then
                                     DataLine = DataLine & " * " & ConversionArray(2, ConvertParam1From, ConvertParam1To, 0)
-                                    DataLine = DataLine & " \ " & ConversionArray(3, ConvertParam1From, ConvertParam1To, 0)
+                                    DataLine = DataLine & " / " & ConversionArray(3, ConvertParam1From, ConvertParam1To, 0)
                                 ElseIf SourceParameter = "G" Then
                                     If NodeTypeList(i) = "L" Then
                                         DataLine = DataLine & " * " & ConversionArray(4, ConvertParam1From, ConvertParam1To, 0)

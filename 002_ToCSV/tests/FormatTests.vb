@@ -53,6 +53,16 @@ Public Class FormatTests
     Public Sub TssPutsSteadyHeatFirstAndAppliesAreaMultiplier()
         AssertRows(Load("TSS_Q.OUT", "TSS", "Q"), "SS,0.0,100.0,200.0", "0,1,3",
                    "SUB1.101 -> 5.0,1.0,2.0,3.0", "SUB1.102 -> 14,8,10,12", "SUB1.103 -> 0.4,0.5,0.6,0.7")
+
+        ' More HEAT arrays than the 10001 rows NodeList starts with.
+        Dim Lines As New List(Of String) From {"1000 = $ TIMEARRAY", "0.0"}
+        For i As Integer = 1 To 10100
+            Lines.Add("1001 = $ HEAT : SUB1." & i)
+            Lines.Add("1.0")
+        Next
+        Dim Data As tarpDataSet = Load(WriteLines(Lines), "TSS", "Q")
+        Assert.Equal(10100, Data.NoNodes)
+        Assert.Equal("SUB1.10100", Data.NodeList(10099))
     End Sub
 
     <Fact>
@@ -77,6 +87,16 @@ Public Class FormatTests
     Public Sub TmgReadsOneTimestepPerBlock()
         AssertRows(Load("TMG_T.OUT", "TMG", "T"), "0.0,100.0,200.0", "-1,0,2",
                    "101 -> 20.5,25.5,30.5", "102 -> 21.0,26.0,31.0", "103 -> 22.5,27.5,32.5")
+
+        ' More timesteps than the 1001 places TimeSteps starts with.
+        Dim Lines As New List(Of String)
+        For i As Integer = 0 To 1100
+            Lines.Add("-99999  " & i)
+            Lines.Add("101 " & i)
+        Next
+        Dim Data As tarpDataSet = Load(WriteLines(Lines), "TMG", "T")
+        Assert.Equal(1101, Data.NoTimesteps)
+        Assert.Equal("1100", Data.TimeSteps(1100))
     End Sub
 
     <Fact>

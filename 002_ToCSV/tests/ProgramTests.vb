@@ -29,6 +29,7 @@ Public Class ProgramTests
         Assert.Contains("SourceParameter:X not recognized", Convert(Folder, "-X S85.OUT"))
         Assert.False(IO.File.Exists(IO.Path.Combine(Folder, "S85.csv")))
         Assert.Contains("Input File not found", Convert(Folder, "-T NONE.OUT"))
+        Assert.Contains("Input File not found", Convert(Folder, "-T"))
         Assert.Contains("No Input File or Format Specified", Convert(Folder, ""))
         Assert.Contains("Usage: ToCSV.exe -parameter filename", Convert(Folder, "-?"))
     End Sub

@@ -13,6 +13,13 @@ Friend Module SampleData
         Return Data
     End Function
 
+    ' Writes Lines to a new temporary file and returns its path, which Load takes as it is.
+    Function WriteLines(ByVal Lines As IEnumerable(Of String)) As String
+        Dim FileName As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllLines(FileName, Lines)
+        Return FileName
+    End Function
+
     ''' <summary>
     ''' TimeSteps joined by commas; Cycle is "SSIndex,LastCycleStart,LastCycleEnd"; each row is
     ''' "NodeList -> CSVData".

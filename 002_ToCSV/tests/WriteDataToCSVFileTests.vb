@@ -32,6 +32,17 @@ Public Class WriteDataToCSVFileTests
         Output.FilterCriteria = "1-3"
         Assert.Equal({"Node#,100,200", "1,=10 * 1.8 + 32,=20 * 1.8 + 32", "2,=11 * 1.8 + 32,=21 * 1.8 + 32"},
                      Write(Output, True))
+
+        ' Heat flux is divided by the area factor; capacitance takes its own factor.
+        Output = NewDataSet("1")
+        Output.MatrixData = New String(,) {{"10", "20"}}
+        Output.SourceParameter = "Q"""
+        Output.ConversionArray(2, 0, 1, 0) = 2
+        Output.ConversionArray(3, 0, 1, 0) = 4
+        Assert.Equal({"Node#,100,200", "1,=10 * 2 / 4,=20 * 2 / 4"}, Write(Output, True))
+        Output.SourceParameter = "C"
+        Output.ConversionArray(6, 0, 1, 0) = 3
+        Assert.Equal({"Node#,100,200", "1,=10 * 3,=20 * 3"}, Write(Output, True))
     End Sub
 
     <Fact>
