@@ -16,19 +16,18 @@ namespace Expand
 
 		public static string ReadBinaryLine(int FileSpec)
 		{
-			string amp = "";
-			string result;
+			string line = "";
 			byte byteRead = 0;
             while (true)
             {
-				FileSystem.FileGet(FileSpec, ref byteRead, -1L);
-				amp += Conversions.ToString(Strings.Chr((int) byteRead));
+				FileSystem.FileGet(FileSpec, ref byteRead);
+				line += Strings.Chr(byteRead).ToString();
 				// Only a CR LF pair ends a line; a lone CR or LF stays in the result.
-				if (StringType.StrLike(amp, "*\r\n", CompareMethod.Binary))
+				if (StringType.StrLike(line, "*\r\n", CompareMethod.Binary))
                 {
 					// The match guarantees at least two characters, so this length never goes
 					// negative.
-					amp = Strings.Mid(amp, 1, checked(Strings.Len(amp) - 2));
+					line = Strings.Mid(line, 1, checked(Strings.Len(line) - 2));
 					break;
                 }
                 if (FileSystem.EOF(FileSpec))
@@ -36,8 +35,7 @@ namespace Expand
                     break;
                 }
             }
-			result = amp;
-			return result;
+			return line;
 		}
 
 	}

@@ -13,14 +13,14 @@ internal sealed class Collapse
 
 	public static string ReadBinaryLine(int FileSpec)
 	{
-		string ReadBinaryLine = "";
+		string line = "";
 		while (true) {
-			byte C = default;
-			FileSystem.FileGet(FileSpec, ref C);
-			ReadBinaryLine += Strings.Chr(C).ToString();
+			byte byteRead = default;
+			FileSystem.FileGet(FileSpec, ref byteRead);
+			line += Strings.Chr(byteRead).ToString();
 			// Only CR followed by LF ends the line; a lone CR or LF stays in the result.
-			if (Operators.LikeString(ReadBinaryLine, "*\r\n", CompareMethod.Binary)) {
-				ReadBinaryLine = Strings.Mid(ReadBinaryLine, 1, checked(Strings.Len(ReadBinaryLine) - 2));
+			if (Operators.LikeString(line, "*\r\n", CompareMethod.Binary)) {
+				line = Strings.Mid(line, 1, checked(Strings.Len(line) - 2));
 				break;
 			}
 			// Checked after appending, so the file's last byte is kept.
@@ -28,7 +28,7 @@ internal sealed class Collapse
 				break;
 			}
 		}
-		return ReadBinaryLine;
+		return line;
 	}
 }
 }
