@@ -105,7 +105,7 @@ Module Module1
                 .SheetName = "Temp"
                 Dim sRead As New IO.StreamReader(.SourceFile)
                 Dim MyRow As String
-                Dim v1 As Integer = 1
+                Dim LineCount As Integer = 1
                 Do
                     MyRow = sRead.ReadLine()
                     If IsNothing(MyRow) Then
@@ -152,8 +152,8 @@ Module Module1
                         .SourceParameter = "Q"
                         Exit Do
                     End If
-                    v1 += 1
-                    If v1 > 500 Then
+                    LineCount += 1
+                    If LineCount > 500 Then
                         Exit Do
                     End If
                 Loop

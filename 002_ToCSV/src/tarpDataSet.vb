@@ -264,7 +264,7 @@ Public Class tarpDataSet
 
         'ESATAN variables
         Dim qRaiseSum As Integer
-        Dim qRaiseElement As Integer
+        Dim NoLabels As Integer
         Dim Key() As String
         Dim KeyCount As Integer
         Dim HeaderLine As String
@@ -321,13 +321,13 @@ Public Class tarpDataSet
 
         Dim [in] As System.IO.StreamReader
         Dim fso As New Scripting.FileSystemObject
-        Dim qRaise As Object
+        Dim LogFile As Object
 
         IsDesktop = 0
         CombinedDataFound = False
         AreaUnits = ""
         RequestedData = ValidData.AllData
-        qRaise = Nothing
+        LogFile = Nothing
 
         'Redimming the arrays NODELIST and CSVDATA
         ReDim CSVData(10000)
@@ -345,8 +345,8 @@ Public Class tarpDataSet
         On Error GoTo ErrVector
 
         Dname = "Reading Data and storing for " & SheetName
-        If Not IsNothing(qRaise) Then
-            qRaise.WriteLine(Dname)
+        If Not IsNothing(LogFile) Then
+            LogFile.WriteLine(Dname)
         End If
         If DebugDataset = True Then
             MsgBox(Dname)
@@ -366,8 +366,8 @@ Public Class tarpDataSet
         OnceOnly = False
 
         Dname = "Verifying source file exists"
-        If Not IsNothing(qRaise) Then
-            qRaise.WriteLine(Dname)
+        If Not IsNothing(LogFile) Then
+            LogFile.WriteLine(Dname)
         End If
         If DebugDataset = True Then
             MsgBox(Dname)
@@ -388,8 +388,8 @@ Public Class tarpDataSet
         End If
 
         Dname = "Opening TextStream"
-        If Not IsNothing(qRaise) Then
-            qRaise.WriteLine(Dname)
+        If Not IsNothing(LogFile) Then
+            LogFile.WriteLine(Dname)
         End If
         If DebugDataset = True Then
             MsgBox(Dname)
@@ -406,16 +406,16 @@ Public Class tarpDataSet
         NextReportCheckpoint = 5
 
         Dname = "TextStream Opened"
-        If Not IsNothing(qRaise) Then
-            qRaise.WriteLine(Dname)
+        If Not IsNothing(LogFile) Then
+            LogFile.WriteLine(Dname)
         End If
         If DebugDataset = True Then
             MsgBox(Dname)
         End If
 
         Dname = "Defining Search Character"
-        If Not IsNothing(qRaise) Then
-            qRaise.WriteLine(Dname)
+        If Not IsNothing(LogFile) Then
+            LogFile.WriteLine(Dname)
         End If
         If DebugDataset = True Then
             MsgBox(Dname)
@@ -431,8 +431,8 @@ Public Class tarpDataSet
         VarArray2(1) = "="
 
         Dname = "Entering Main Loop"
-        If Not IsNothing(qRaise) Then
-            qRaise.WriteLine(Dname)
+        If Not IsNothing(LogFile) Then
+            LogFile.WriteLine(Dname)
         End If
         If DebugDataset = True Then
             MsgBox(Dname)
@@ -1061,11 +1061,11 @@ Public Class tarpDataSet
                         ' For a plain entry such as "GL(12,34) = 0.5", the two labels become "12"
                         ' and "34" once the bracket characters are removed.
                         temp = DataArray(i).Substring(0, DataArray(i).IndexOf("=") - 1).Trim
-                        Labels = Common.ParseString(temp, ",", qRaiseElement, True)
+                        Labels = Common.ParseString(temp, ",", NoLabels, True)
                         Labels(0) = Labels(0).Substring(1)
                         If Labels(0).IndexOf(":") <> -1 Then Labels(0) = Labels(0).Substring(InStrRev(Labels(0), ":"))
                         If Labels(1).IndexOf(":") <> -1 Then Labels(1) = Labels(1).Substring(InStrRev(Labels(1), ":"))
-                        If qRaiseElement = 2 Then Labels(1) = Labels(1).Substring(0, Labels(1).Length - 1)
+                        If NoLabels = 2 Then Labels(1) = Labels(1).Substring(0, Labels(1).Length - 1)
                         If IsNumeric(Labels(0)) = False Or IsNumeric(Labels(1)) = False Then
                             Stop
                         End If
@@ -1997,8 +1997,8 @@ Public Class tarpDataSet
         End While
 
         Dname = "Done reading File"
-        If Not IsNothing(qRaise) Then
-            qRaise.WriteLine(Dname)
+        If Not IsNothing(LogFile) Then
+            LogFile.WriteLine(Dname)
         End If
         If DebugDataset = True Then
             MsgBox(Dname)
@@ -2008,8 +2008,8 @@ Public Class tarpDataSet
         If SourceFormat = "TSS" Then
 
             Dname = "Adding Steady State Values for TSS"
-            If Not IsNothing(qRaise) Then
-                qRaise.WriteLine(Dname)
+            If Not IsNothing(LogFile) Then
+                LogFile.WriteLine(Dname)
             End If
             If DebugDataset = True Then
                 MsgBox(Dname)
@@ -2056,8 +2056,8 @@ Public Class tarpDataSet
             ' scaled by VCD1 when the lengths agree.
             If VCD2 <> "" And VCD3 <> "" Then
                 Dname = "Adding Steady State Values for Desktop - LoadQ"
-                If Not IsNothing(qRaise) Then
-                    qRaise.WriteLine(Dname)
+                If Not IsNothing(LogFile) Then
+                    LogFile.WriteLine(Dname)
                 End If
                 If DebugDataset = True Then
                     MsgBox(Dname)
@@ -2099,8 +2099,8 @@ Public Class tarpDataSet
 
             Else
                 Dname = "Adding Steady State Values for Desktop - DA11MC"
-                If Not IsNothing(qRaise) Then
-                    qRaise.WriteLine(Dname)
+                If Not IsNothing(LogFile) Then
+                    LogFile.WriteLine(Dname)
                 End If
                 If DebugDataset = True Then
                     MsgBox(Dname)
@@ -2311,8 +2311,8 @@ Public Class tarpDataSet
 
         If SourceFormat = "ESABLK" And SourceParameter Like "G*" Then
             Dname = "Replacing ESATAN Z references with actual Submodel paths"
-            If Not IsNothing(qRaise) Then
-                qRaise.WriteLine(Dname)
+            If Not IsNothing(LogFile) Then
+                LogFile.WriteLine(Dname)
             End If
             If DebugDataset = True Then
                 MsgBox(Dname)
@@ -2349,8 +2349,8 @@ Public Class tarpDataSet
         fso = Nothing
 
         Dname = "Redimensioning the Data Arrays"
-        If Not IsNothing(qRaise) Then
-            qRaise.WriteLine(Dname)
+        If Not IsNothing(LogFile) Then
+            LogFile.WriteLine(Dname)
         End If
         If DebugDataset = True Then
             MsgBox(Dname)
@@ -2368,8 +2368,8 @@ Public Class tarpDataSet
 
         If SearchChar <> "L" Then
             Dname = "Defining Last Cycle and Output TImesteps"
-            If Not IsNothing(qRaise) Then
-                qRaise.WriteLine(Dname)
+            If Not IsNothing(LogFile) Then
+                LogFile.WriteLine(Dname)
             End If
             If DebugDataset = True Then
                 MsgBox(Dname)
@@ -2457,9 +2457,9 @@ Public Class tarpDataSet
         ' Warnings such as non-convergence set ErrorEncountered but do not stop output.
         If ErrStatus <> "" Then
             ErrorEncountered = True
-            If Not IsNothing(qRaise) Then
+            If Not IsNothing(LogFile) Then
                 MsgBox("Warnings encountered during processing.  Please check log file")
-                qRaise.WriteLine("Warnings encountered during processing:" & ErrStatus)
+                LogFile.WriteLine("Warnings encountered during processing:" & ErrStatus)
             End If
         End If
 
@@ -2469,8 +2469,8 @@ ErrVector:
         MsgBox("Error occurred in GetCSVData method on DataSet " & SheetName & vbNewLine & "Last known checkpoint was " & Dname _
             & vbNewLine & "Last InputStr was " & vbNewLine & TempString & vbNewLine & Err.Description _
             & vbNewLine & "at line number " & Err.Erl)
-        If Not IsNothing(qRaise) Then
-            qRaise.WriteLine("Error occurred in GetCSVData method on DataSet " & SheetName & vbNewLine & "Last known checkpoint was " & Dname _
+        If Not IsNothing(LogFile) Then
+            LogFile.WriteLine("Error occurred in GetCSVData method on DataSet " & SheetName & vbNewLine & "Last known checkpoint was " & Dname _
                 & vbNewLine & "Last InputStr was " & vbNewLine & TempString & vbNewLine & Err.Description _
                 & vbNewLine & "at line number " & Err.Erl)
         End If
